@@ -1,0 +1,28 @@
+Imports System.CodeDom.Compiler
+Imports System.Security.Permissions
+Imports System.Windows.Forms
+Imports System.Xml.Serialization
+
+Imports DTMFuncs = MIDETRA.DTM.PrivateFunctions
+
+
+Namespace Model.PrivateFunctions
+
+    ''' <summary>
+    ''' 値の設定か動作する時に、追加の操作を（値の編集など）許可するインターフェイス
+    ''' </summary>
+    Public Interface IPreEditHandler
+
+#Region "Properties"
+
+        ''' <summary>
+        ''' Write-only: the handler receives the pre-edit lock state, but this interface offers no
+        ''' way to read it.
+        ''' </summary>
+        WriteOnly Property PreEditLock() As DTMFuncs.ParameterControl.PreEditState
+
+#End Region
+
+    End Interface
+
+End Namespace
