@@ -15,6 +15,7 @@ Public Class ParameterEditControl
     Private m_Action As New Button With {.Width = 70, .Visible = False}
     Private m_ToolTip As New ToolTip
     Private m_Updating As Boolean
+    Private m_ReportedValue As String = String.Empty
     Private m_IsInEditMode As Boolean
     Private m_ValueIsChanged As Boolean
     Private m_ParameterStyle As ParamStyle
@@ -45,6 +46,7 @@ Public Class ParameterEditControl
         AddHandler m_ValueBox.Enter, Sub(s, e) BeginEdit()
         AddHandler m_ValueBox.Leave, Sub(s, e) FinishEditing(False)
         AddHandler m_ValueBox.TextChanged, AddressOf OnValueBoxChanged
+        AddHandler m_ValueBox.SelectedIndexChanged, AddressOf OnValueBoxChanged
         AddHandler m_Action.Click, Sub(s, e) RaiseEvent ElementClicked(Me, New ElementEventArgs(CtlElement.ActionButton))
     End Sub
 
@@ -56,8 +58,12 @@ Public Class ParameterEditControl
         m_IsInEditMode = Not e.Cancel
     End Sub
 
+    ''' <summary>
+    ''' A list raises SelectedIndexChanged, a free value TextChanged; one change is reported once.
+    ''' </summary>
     Private Sub OnValueBoxChanged(ByVal sender As Object, ByVal e As EventArgs)
-        If m_Updating Then Return
+        If m_Updating OrElse m_ValueBox.Text = m_ReportedValue Then Return
+        m_ReportedValue = m_ValueBox.Text
         m_ValueIsChanged = True
         RaiseEvent ValueChanged(Me, EventArgs.Empty)
     End Sub
@@ -89,6 +95,7 @@ Public Class ParameterEditControl
         Set(ByVal value As String)
             m_Updating = True
             m_ValueBox.Text = value
+            m_ReportedValue = m_ValueBox.Text
             m_Updating = False
             m_ValueIsChanged = False
         End Set
