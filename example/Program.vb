@@ -12,7 +12,7 @@ Public Class Program
     Public Shared Function CreateParameters() As List(Of IGroupItemBinding)
         Dim lTemperature As New CExampleParameter("Temperature", "25") With {
             .UiLabel = "Temperature", .Unit = "°C", .IsNumeric = True, .DefaultValue = "20",
-            .Help = "Set point of the heater", .Style = ParameterStyle.Value, .IsEditable = True}
+            .Help = "Set point of the heater", .Style = ParameterStyle.Value}
         lTemperature.RangeMinValues.Add("0")
         lTemperature.RangeMaxValues.Add("100")
         Dim lMode As New CExampleParameter("Mode", "Auto") With {
