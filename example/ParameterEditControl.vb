@@ -20,7 +20,6 @@ Public Class ParameterEditControl
     Private m_ValueIsChanged As Boolean
     Private m_ParameterStyle As ParamStyle
     Private m_CurrentStatus As ParamState
-    Private m_ItemLocked As Boolean
     Private m_PreEditLock As PreEditState
 
     Public Event StartEdit As CancelEventHandler Implements IParameterControl.StartEdit
@@ -290,10 +289,9 @@ Public Class ParameterEditControl
 
     Public Property ItemLocked() As Boolean Implements IParameterControl.ItemLocked
         Get
-            Return m_ItemLocked
+            Return Not m_ValueBox.Enabled
         End Get
         Set(ByVal value As Boolean)
-            m_ItemLocked = value
             m_ValueBox.Enabled = Not value
         End Set
     End Property
