@@ -144,9 +144,11 @@ Public Class ParameterEditControl
         End Get
         Set(ByVal value As String())
             m_Updating = True
+            Dim lText As String = m_ValueBox.Text
             m_ValueBox.Items.Clear()
             If value IsNot Nothing Then m_ValueBox.Items.AddRange(value)
             m_ValueBox.DropDownStyle = If(value Is Nothing, ComboBoxStyle.DropDown, ComboBoxStyle.DropDownList)
+            m_ValueBox.Text = lText
             m_Updating = False
         End Set
     End Property

@@ -107,6 +107,10 @@ Public Class ParameterControlHostTests
         m_Controls("Mode").SetEditValue("Manual")
         Assert.Contains("DoPreEdit Mode: True", m_Originator.Log)
         Assert.Contains("EditParameterValue Mode=Manual Modified", m_Originator.Log)
+        ' The commit's refresh keeps the selection, so ending the edit commits no empty value.
+        Assert.Equal("Manual", m_Controls("Mode").Value)
+        m_Controls("Mode").FinishEditing(False)
+        Assert.DoesNotContain(m_Originator.Log, Function(aLine) aLine.StartsWith("EditParameterValue Mode= "))
 
         Dim lTemperature As ParameterEditControl = m_Controls("Temperature")
         lTemperature.SetEditValue("150")
