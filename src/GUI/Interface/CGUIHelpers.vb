@@ -204,8 +204,8 @@ Public Class CGUIHelpers
     Public Shared Function GetSizedIconImage(ByVal aIcon As Icon, ByVal aImageSize As Size) As Image
         Dim lResizedIcon As New Icon(aIcon, aImageSize)
         Dim lIconImage As Bitmap = lResizedIcon.ToBitmap
-        ' The bitmap is taken before the resized icon's handle is released.
-        DestroyIcon(lResizedIcon.Handle)
+        ' The bitmap is taken before the resized icon, which owns its handle, is disposed.
+        lResizedIcon.Dispose()
         Return lIconImage
     End Function
 
@@ -215,7 +215,9 @@ Public Class CGUIHelpers
         If lIcon Is Nothing Then
             Return Nothing
         End If
-        Return lIcon.ToBitmap
+        Dim lIconImage As Image = lIcon.ToBitmap
+        lIcon.Dispose()
+        Return lIconImage
     End Function
 
 
@@ -280,6 +282,7 @@ Public Class CGUIHelpers
             lIcon = New System.Drawing.Icon(p_icon, p_icon.Size)
             DestroyIcon(p_icon.Handle)
         End If
+        lBitmap.Dispose()
         Return lIcon
     End Function
 
