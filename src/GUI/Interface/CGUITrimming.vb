@@ -128,10 +128,12 @@ Public Class CGUITrimming
     Private Shared Function GetStringFormatAlignment(ByVal aLabel As Label, ByVal aStringFormat As StringFormat) As StringFormat
         ' Add the Vertical Alignment
         Select Case aLabel.TextAlign
-            ' Only the middle row sets vertical centring. Top and bottom alignments leave
-            ' LineAlignment at its default.
+            ' The middle row centres vertically and the bottom row aligns to the bottom. Top
+            ' alignments leave LineAlignment at its default.
             Case ContentAlignment.MiddleCenter, ContentAlignment.MiddleLeft, ContentAlignment.MiddleRight
                 aStringFormat.LineAlignment = StringAlignment.Center
+            Case ContentAlignment.BottomCenter, ContentAlignment.BottomLeft, ContentAlignment.BottomRight
+                aStringFormat.LineAlignment = StringAlignment.Far
         End Select
         ' Add the Alignment
         Select Case aLabel.TextAlign
@@ -182,15 +184,15 @@ Public Class CGUITrimming
     ''' ShowLabelStringTrimming overloads that take a size.
     ''' </summary>
     Public Shared Function ReqiuredMeasuredSize(ByVal aGraphics As Graphics, ByVal aLabel As Windows.Forms.Label) As SizeF
-        Dim lLabelStringFormat As StringFormat
-        lLabelStringFormat = GetStringFormatAlignment(aLabel, New StringFormat)
-        Return ReqiuredMeasuredSize(aGraphics, aLabel.Text, aLabel.Font, aLabel.ClientRectangle, lLabelStringFormat)
+        Using lLabelStringFormat As StringFormat = GetStringFormatAlignment(aLabel, New StringFormat)
+            Return ReqiuredMeasuredSize(aGraphics, aLabel.Text, aLabel.Font, aLabel.ClientRectangle, lLabelStringFormat)
+        End Using
     End Function
 
     Public Shared Function ReqiuredMeasuredSize(ByVal aGraphics As Graphics, ByVal aText As Windows.Forms.TextBox) As SizeF
-        Dim lLabelStringFormat As StringFormat
-        lLabelStringFormat = GetStringFormatAlignment(aText, New StringFormat)
-        Return ReqiuredMeasuredSize(aGraphics, aText.Text, aText.Font, aText.ClientRectangle, lLabelStringFormat)
+        Using lLabelStringFormat As StringFormat = GetStringFormatAlignment(aText, New StringFormat)
+            Return ReqiuredMeasuredSize(aGraphics, aText.Text, aText.Font, aText.ClientRectangle, lLabelStringFormat)
+        End Using
     End Function
 
     Public Shared Sub ShowLabelStringTrimming(ByVal e As PaintEventArgs, ByVal aLabel As Windows.Forms.Label, ByVal aToolTip As System.Windows.Forms.ToolTip, ByVal aToolTipText As String)
