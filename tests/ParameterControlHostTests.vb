@@ -168,6 +168,9 @@ Public Class ParameterControlHostTests
         ClickMenu(lTemperature, "Stored")
         Assert.Equal("25", lTemperature.Value)
         ClickMenu(lTemperature, "Help")
+        ' A control reached through NextConsumer has a menu of its own.
+        ClickMenu(m_Controls("Chained"), "Max")
+        Assert.Equal("100", m_Controls("Chained").Value)
         Assert.Equal("Help|Default: 20|Stored: 25|Min: 0|Max: 100", _
                      String.Join("|", lTemperature.ContextMenu.MenuItems.Cast(Of MenuItem).Select(Function(aItem) aItem.Text)))
     End Sub

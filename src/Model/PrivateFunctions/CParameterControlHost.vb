@@ -413,8 +413,8 @@ Namespace Model.PrivateFunctions
               AddHandler ParamCtl.ElementClicked, AddressOf OnElementClick
 
               ' Handling of the context menu of a parameter control
-              PrvCtl.ContextMenu = New ContextMenu
-              AddHandler PrvCtl.ContextMenu.Popup, AddressOf OnContextMenuOpening
+              DirectCast(ParamCtl, Control).ContextMenu = New ContextMenu
+              AddHandler DirectCast(ParamCtl, Control).ContextMenu.Popup, AddressOf OnContextMenuOpening
 
               Dim CR As New ControlRoot(ParamCtl, _GroupItems)
               _ParameterControls.Add(CR)
