@@ -142,6 +142,10 @@ Public Class PrivateFunctionTests
         Assert.Null(lLoader.GetInvokeMethode(lAssembly, cClass & "Count", New Object() {"wrong type", Nothing}, Nothing))
         Assert.False(lLoader.InvokeFunction(lLoader.GetInvokeMethode(lAssembly, cClass & "Fail", lArgs, Nothing), lArgs, lResult))
         Assert.Equal(2, lResult)
+        ' Arguments that are all Nothing are still handed to the method.
+        Dim lNoArgs As Object() = {Nothing, Nothing}
+        Assert.True(lLoader.InvokeFunction(lLoader.GetInvokeMethode(lAssembly, cClass & "MakeControl", lNoArgs, Nothing), lNoArgs, lResult))
+        Assert.IsType(Of CTestFunctions)(lResult)
     End Sub
 
     <Fact>

@@ -364,8 +364,8 @@ Namespace Model.PrivateFunctions
         Public Function InvokeFunction(ByVal aMethod2invoke As MethodInfo, ByVal aobjParameters() As Object, ByRef aobjRes As Object) As Boolean
             Try
                 Dim lnParamCount As Integer = 0
-                ' Only non-Nothing entries are counted. If there are none, Nothing is passed as
-                ' the argument array.
+                ' Only non-Nothing entries are counted. If there are none and the method takes no
+                ' parameters, Nothing is passed as the argument array.
                 If Not aobjParameters Is Nothing Then
                     For lnIndex As Integer = 0 To aobjParameters.Length - 1
                         If Not aobjParameters(lnIndex) Is Nothing Then
@@ -374,7 +374,7 @@ Namespace Model.PrivateFunctions
                     Next
                 End If
 
-                If lnParamCount > 0 Then
+                If lnParamCount > 0 OrElse aMethod2invoke.GetParameters.Length > 0 Then
                     ' For a static method Invoke ignores the target object.
                     aobjRes = aMethod2invoke.Invoke(aMethod2invoke, aobjParameters)
                 Else
@@ -384,9 +384,10 @@ Namespace Model.PrivateFunctions
 
             Catch ex As Exception
                 ' Invoke wraps an exception thrown by the called method in
-                ' TargetInvocationException. The inner exception holds the method's own error.
+                ' TargetInvocationException. The inner exception holds the method's own error; an
+                ' error of Invoke itself has none and is traced as it is.
                 ' aobjRes is left unchanged on failure.
-                CTraceLog.TraceErrorExceptionCC(m_EventLog, ex.InnerException)
+                CTraceLog.TraceErrorExceptionCC(m_EventLog, If(ex.InnerException, ex))
             End Try
             Return False
         End Function
