@@ -17,19 +17,17 @@ Public Class LabelExtended
     Public Event TrimmingChanged As EventHandler
 
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
-        Dim requreq_Size As SizeF = ReqiuredMeasuredSize(e.Graphics, Me)
+        Dim lRequiredSize As SizeF = ReqiuredMeasuredSize(e.Graphics, Me)
 
-        Dim requireS_IsTrimming As Boolean = ShowLabelStringTrimming(e, Me, requreq_Size)
+        Dim lIsTrimming As Boolean = ShowLabelStringTrimming(e, Me, lRequiredSize)
 
         ' When trimming is reported, base painting is skipped.
-        If requireS_IsTrimming Then
-            ' NA
-        Else
+        If Not lIsTrimming Then
             MyBase.OnPaint(e)
         End If
 
         ' Set after every paint, so IsTrimmming is False until the first paint.
-        SetIsTrimmming() = requireS_IsTrimming
+        SetIsTrimmming() = lIsTrimming
     End Sub
 
     ReadOnly Property IsTrimmming() As Boolean
