@@ -143,11 +143,8 @@ Public Class CGUIHelpers
 
     Public Shared Function FontFromConfiguration(ByVal aFontCfgString As String) As System.Drawing.Font
         Dim lSearchFontStr As String
-        Dim parts() As String
 
         lSearchFontStr = aFontCfgString.Trim
-
-        parts = lSearchFontStr.Split(",")
 
         Dim lFC As New FontConverter
         Dim newFont As Drawing.Font
@@ -277,10 +274,10 @@ Public Class CGUIHelpers
         Dim lBitmap As New Bitmap(aImage)
         ' GetHicon creates an unmanaged icon handle. The returned icon is built from it before the
         ' handle is released with DestroyIcon.
-        Dim p_icon As System.Drawing.Icon = System.Drawing.Icon.FromHandle(lBitmap.GetHicon)
-        If Not p_icon Is Nothing Then
-            lIcon = New System.Drawing.Icon(p_icon, p_icon.Size)
-            DestroyIcon(p_icon.Handle)
+        Dim lHandleIcon As Icon = Icon.FromHandle(lBitmap.GetHicon)
+        If Not lHandleIcon Is Nothing Then
+            lIcon = New Icon(lHandleIcon, lHandleIcon.Size)
+            DestroyIcon(lHandleIcon.Handle)
         End If
         lBitmap.Dispose()
         Return lIcon
