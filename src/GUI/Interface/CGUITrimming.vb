@@ -32,38 +32,38 @@ Public Class CGUITrimming
         Dim textOrigin As PointF
         Dim textRect As RectangleF
         Dim textRectSize As SizeF
-        Dim imgRect As PointF
-        Dim imgRectSize As SizeF
+        Dim imgOrigin As PointF
+        Dim imgSize As SizeF
         Dim imageDraw As Boolean
-        Dim lDrawed As Boolean
+        Dim lDrawn As Boolean
 
         ' Create a brush for the text foreground.
         textForeColorBrush = New SolidBrush(aTextForeColor)
-        ' Datermine the initial text Origin point.
+        ' Determine the initial text origin point.
         textOrigin = New PointF(aTextRect.X, aTextRect.Y)
         textRectSize = New SizeF(aTextRect.Width, aTextRect.Height)
         textRect = New RectangleF(textOrigin, textRectSize)
-        imgRect = New PointF(0, 0)
+        imgOrigin = New PointF(0, 0)
         '
-        lDrawed = False
+        lDrawn = False
         imageDraw = False
         If Not aImage Is Nothing Then
             ' The image is taken into account only if it is narrower than the area. When it is, it
             ' takes its width away from the text.
             If aTextRect.Width > aImage.Width Then
-                imgRectSize = New SizeF(aImage.Width, aImage.Height)
-                textRectSize.Width = textRectSize.Width - imgRectSize.Width
+                imgSize = New SizeF(aImage.Width, aImage.Height)
+                textRectSize.Width = textRectSize.Width - imgSize.Width
                 ' The image is centred vertically, for example (24 - 16) / 2 = 4 for a
                 ' 24-pixel-high area and a 16-pixel image.
-                imgRect.Y = (textRectSize.Height - imgRectSize.Height) / 2
+                imgOrigin.Y = (textRectSize.Height - imgSize.Height) / 2
                 If aImageAlignment = ContentAlignment.MiddleRight Then
                     ' For a right-aligned image, for example a width of 100 with a 16-pixel image,
                     ' the text is 84 wide and the image starts at x = 84. For every other
                     ' alignment the image stays at x = 0 and the text moves right by the image
                     ' width.
-                    imgRect.X = textRectSize.Width
+                    imgOrigin.X = textRectSize.Width
                 Else
-                    textOrigin = New PointF(textRect.X + imgRectSize.Width, aTextRect.Y)
+                    textOrigin = New PointF(textRect.X + imgSize.Width, aTextRect.Y)
                 End If
                 ' ReCreate the TextRectsize References
                 textRect = New RectangleF(textOrigin, textRectSize)
@@ -80,11 +80,11 @@ Public Class CGUITrimming
                 e.Graphics.Clear(aTextBackColor)
             End If
             e.Graphics.DrawString(aText, aTextFont, textForeColorBrush, textRect, aTextFormat)
-            ' Draw the Optitional Image
+            ' Draw the optional image
             If imageDraw Then
-                e.Graphics.DrawImage(aImage, imgRect)
+                e.Graphics.DrawImage(aImage, imgOrigin)
             End If
-            lDrawed = True
+            lDrawn = True
         End If
         ' Release the graphics resources.
         textForeColorBrush.Dispose()
@@ -92,7 +92,7 @@ Public Class CGUITrimming
         aTextFormat.Dispose()
         aTextFormat = Nothing
 
-        Return lDrawed
+        Return lDrawn
     End Function
 
     Private Shared Sub ShowLabelStringTrimmingIntern(ByVal e As PaintEventArgs, ByVal aLabel As Label, ByVal aLabelStringFormat As StringFormat, _
@@ -190,8 +190,8 @@ Public Class CGUITrimming
     End Function
 
     Public Shared Function ReqiuredMeasuredSize(ByVal aGraphics As Graphics, ByVal aText As Windows.Forms.TextBox) As SizeF
-        Using lLabelStringFormat As StringFormat = GetStringFormatAlignment(aText, New StringFormat)
-            Return ReqiuredMeasuredSize(aGraphics, aText.Text, aText.Font, aText.ClientRectangle, lLabelStringFormat)
+        Using lTextStringFormat As StringFormat = GetStringFormatAlignment(aText, New StringFormat)
+            Return ReqiuredMeasuredSize(aGraphics, aText.Text, aText.Font, aText.ClientRectangle, lTextStringFormat)
         End Using
     End Function
 
