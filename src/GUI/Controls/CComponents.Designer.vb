@@ -159,14 +159,14 @@ Public Class CComponents
     End Function
 
     Public Function GetStatusImageList() As Dictionary(Of MIDETRA.DTM.Model.DataBinding.ParameterState, Drawing.Image)
-        Dim aResult As New Dictionary(Of Model.DataBinding.ParameterState, System.Drawing.Image)
+        Dim lResult As New Dictionary(Of Model.DataBinding.ParameterState, System.Drawing.Image)
 
-        Dim strState As MIDETRA.DTM.Model.DataBinding.ParameterState
-        For Each strState In [Enum].GetValues(GetType(MIDETRA.DTM.Model.DataBinding.ParameterState))
-            aResult.Add(strState, GetStatusImage(strState))
+        Dim lState As MIDETRA.DTM.Model.DataBinding.ParameterState
+        For Each lState In [Enum].GetValues(GetType(MIDETRA.DTM.Model.DataBinding.ParameterState))
+            lResult.Add(lState, GetStatusImage(lState))
         Next
 
-        Return aResult
+        Return lResult
     End Function
 
     Public Function GetSourceImage(ByVal aStatusIndex As MIDETRA.DTM.Model.DataBinding.ParameterSource) As Drawing.Image
@@ -206,14 +206,14 @@ Public Class CComponents
     '''   Creates a dictionary of source/image piars. 
     ''' </summary>
     Public Function GetSourceImageList() As Dictionary(Of MIDETRA.DTM.Model.DataBinding.ParameterSource, Drawing.Image)
-        Dim aResult As New Dictionary(Of MIDETRA.DTM.Model.DataBinding.ParameterSource, Drawing.Image)
+        Dim lResult As New Dictionary(Of MIDETRA.DTM.Model.DataBinding.ParameterSource, Drawing.Image)
 
-        Dim strSource As MIDETRA.DTM.Model.DataBinding.ParameterSource
-        For Each strSource In [Enum].GetValues(GetType(MIDETRA.DTM.Model.DataBinding.ParameterSource))
-            aResult.Add(strSource, GetSourceImage(strSource))
+        Dim lSource As MIDETRA.DTM.Model.DataBinding.ParameterSource
+        For Each lSource In [Enum].GetValues(GetType(MIDETRA.DTM.Model.DataBinding.ParameterSource))
+            lResult.Add(lSource, GetSourceImage(lSource))
         Next
 
-        Return aResult
+        Return lResult
     End Function
 End Class
 End Namespace
