@@ -32,7 +32,7 @@ Public Class CPrivateFunction
 
 #End Region '.Net (De-)Initialization
 
-#Region "protected You"
+#Region "Protected interface"
 
     ''' <summary>
     ''' Returns 1 when the method is found with the requested return type, 0 when it is found with
@@ -127,7 +127,7 @@ Public Class CPrivateFunction
 #Region "Public interface"
 
     ' Delegate to provide dynamic binding for Global Private Functions in conjunction with Action Handling
-    Public Delegate Sub PrivFuncDelegate(ByVal aParameters() As MIDETRA.DTM.PrivateFunctions.IFunctionArgument, ByVal astrFileName As MIDETRA.DTM.PrivateFunctions.IAppEnvironment)
+    Public Delegate Sub PrivFuncDelegate(ByVal aParameters() As IFunctionArgument, ByVal aEnvironment As IAppEnvironment)
 
     ' Helper to execute target function. Call is encapsuled in a try catch.
     Public Shared Function Update(ByVal apFunction As PrivFuncDelegate, ByVal aFuncArgs As IFunctionArgument(), ByVal aEnvironment As IAppEnvironment) As Boolean
