@@ -34,24 +34,24 @@ Namespace Model.PrivateFunctions
             If IsNothing(aStrA) Then aStrA = ""
             If IsNothing(aStrB) Then aStrB = ""
             Try
-                Dim lstrlstr1() As String
-                Dim lstrlstr2() As String
+                Dim lstrPartsA() As String
+                Dim lstrPartsB() As String
 
-                lstrlstr1 = aStrA.Split(New Char() {"."c})
-                lstrlstr2 = aStrB.Split(New Char() {"."c})
+                lstrPartsA = aStrA.Split(New Char() {"."c})
+                lstrPartsB = aStrB.Split(New Char() {"."c})
 
                 Dim lX As Integer
                 ' Compares dot-separated segments from the right, case-sensitively. Example:
                 ' "A.B.C" against "B.C" is True, against "X.C" is False. If aStrB has more
                 ' segments than aStrA, the result is False.
-                Dim lnMinCount As Integer = lstrlstr2.Length - 1
-                Dim lnLen2 As Integer = lstrlstr1.Length - 1
-                If lnMinCount <= lnLen2 Then
-                    For lX = lnMinCount To 0 Step -1
-                        If Not lstrlstr2(lX).Equals(lstrlstr1(lnLen2)) Then
+                Dim lnIndexB As Integer = lstrPartsB.Length - 1
+                Dim lnIndexA As Integer = lstrPartsA.Length - 1
+                If lnIndexB <= lnIndexA Then
+                    For lX = lnIndexB To 0 Step -1
+                        If Not lstrPartsB(lX).Equals(lstrPartsA(lnIndexA)) Then
                             Return False
                         End If
-                        lnLen2 -= 1
+                        lnIndexA -= 1
                     Next
 
                     Return True
@@ -68,9 +68,9 @@ Namespace Model.PrivateFunctions
             aClass = ""
             aNameSpace = ""
             Try
-                Dim lstrlstr() As String
+                Dim lstrParts() As String
 
-                lstrlstr = aStrA.Split(New Char() {"."c})
+                lstrParts = aStrA.Split(New Char() {"."c})
 
                 Dim lnCount As Integer = 1
                 Dim lX As Integer
@@ -78,16 +78,16 @@ Namespace Model.PrivateFunctions
                 ' class "C" and namespace "A.B". A one-segment string leaves class and namespace
                 ' empty, so they are not checked. A Nothing string is caught and leaves all three
                 ' empty.
-                For lX = lstrlstr.Length - 1 To 0 Step -1
+                For lX = lstrParts.Length - 1 To 0 Step -1
                     Select Case lnCount
                         Case 1
-                            aFuncName = lstrlstr(lX)
+                            aFuncName = lstrParts(lX)
                         Case 2
-                            aClass = lstrlstr(lX)
+                            aClass = lstrParts(lX)
                         Case 3
-                            aNameSpace = lstrlstr(lX)
+                            aNameSpace = lstrParts(lX)
                         Case Else
-                            aNameSpace = lstrlstr(lX) & "." & aNameSpace
+                            aNameSpace = lstrParts(lX) & "." & aNameSpace
                     End Select
                     lnCount += 1
                 Next
@@ -216,15 +216,15 @@ Namespace Model.PrivateFunctions
         End Function
 
         Public Function LoadAssembly(ByVal astrFilename As String) As [Assembly]
-            Dim lobjAsse As [Assembly] = Nothing
+            Dim lobjAssembly As [Assembly] = Nothing
             Try
                 ' Assembly.Load takes an assembly display name, not a file path. A failure is
                 ' traced and returns Nothing.
-                lobjAsse = [Assembly].Load(astrFilename)
+                lobjAssembly = [Assembly].Load(astrFilename)
             Catch ex As Exception
                 CTraceLog.TraceErrorExceptionCC(m_EventLog, ex)
             End Try
-            Return lobjAsse
+            Return lobjAssembly
         End Function
 
         Public Function GetMethodeReturnType(ByVal aobjAssembly As [Assembly], ByVal astrFunctionName As String, ByRef aType As TypeCode) As Boolean
@@ -238,25 +238,25 @@ Namespace Model.PrivateFunctions
                 For Each lType As Type In aobjAssembly.GetTypes()
                     Dim lmiMembers As MethodInfo() = lType.GetMethods(BindingFlags.Public Or BindingFlags.Static)
 
-                    For Each lmiMehtod As MethodInfo In lmiMembers
+                    For Each lmiMethod As MethodInfo In lmiMembers
                         'exam if it is the right member
 
                         If lstrNameSpace <> "" Then
                             ' Every method of lType has the same ReflectedType, so a mismatch
                             ' skips the rest of this type.
-                            If Not ExamineString(lmiMehtod.ReflectedType.Namespace, lstrNameSpace) Then Exit For
+                            If Not ExamineString(lmiMethod.ReflectedType.Namespace, lstrNameSpace) Then Exit For
                         End If
                         If lstrClass <> "" Then
-                            If lmiMehtod.ReflectedType.Name <> lstrClass Then Exit For
+                            If lmiMethod.ReflectedType.Name <> lstrClass Then Exit For
                         End If
-                        If Not lmiMehtod.Name.Equals(lstrFunctionName) Then Continue For
+                        If Not lmiMethod.Name.Equals(lstrFunctionName) Then Continue For
 
                         ' Void is reported as TypeCode.Empty. Non-primitive return types give
                         ' TypeCode.Object.
-                        If lmiMehtod.ReturnType.Name.CompareTo("Void") = 0 Then
+                        If lmiMethod.ReturnType.Name.CompareTo("Void") = 0 Then
                             aType = TypeCode.Empty
                         Else
-                            aType = Type.GetTypeCode(lmiMehtod.ReturnType)
+                            aType = Type.GetTypeCode(lmiMethod.ReturnType)
                         End If
                         ' The first method with this name wins; overloads are not told apart.
                         ' aType is left unchanged when nothing matches.
@@ -291,32 +291,32 @@ Namespace Model.PrivateFunctions
                     Dim llstMethods As ArrayList = Nothing
                     Dim lmiMembers As MethodInfo() = lType.GetMethods(BindingFlags.Public Or BindingFlags.Static)
 
-                    For Each lmiMehtod As MethodInfo In lmiMembers
+                    For Each lmiMethod As MethodInfo In lmiMembers
                         'exam if it is the right member
 
                         If lstrNameSpace <> "" Then
-                            If Not ExamineString(lmiMehtod.ReflectedType.Namespace, lstrNameSpace) Then Exit For
+                            If Not ExamineString(lmiMethod.ReflectedType.Namespace, lstrNameSpace) Then Exit For
                         End If
                         If lstrClass <> "" Then
-                            If lmiMehtod.ReflectedType.Name <> lstrClass Then Exit For
+                            If lmiMethod.ReflectedType.Name <> lstrClass Then Exit For
                         End If
-                        If Not lmiMehtod.Name.Equals(lstrFunctionName) Then Continue For
+                        If Not lmiMethod.Name.Equals(lstrFunctionName) Then Continue For
 
 
                         ' Only overloads whose parameter count equals the argument count are
                         ' candidates. Nothing counts as zero arguments.
-                        If lmiMehtod.GetParameters.Length <> lnParamCount Then Continue For
+                        If lmiMethod.GetParameters.Length <> lnParamCount Then Continue For
 
 
                         Dim lTypeCode As TypeCode
-                        If lmiMehtod.ReturnType.Name.CompareTo("Void") = 0 Then
+                        If lmiMethod.ReturnType.Name.CompareTo("Void") = 0 Then
                             lTypeCode = TypeCode.Empty
                         Else
-                            lTypeCode = Type.GetTypeCode(lmiMehtod.ReturnType)
+                            lTypeCode = Type.GetTypeCode(lmiMethod.ReturnType)
                         End If
                         If CheckTypes(lTypeCode, aDataTypes) Then
                             If llstMethods Is Nothing Then llstMethods = New ArrayList
-                            llstMethods.Add(lmiMehtod)
+                            llstMethods.Add(lmiMethod)
                             ' Set for any candidate, even if its argument types are later
                             ' rejected. This way the "not found" trace only covers name, count or
                             ' return-type misses.
@@ -326,11 +326,10 @@ Namespace Model.PrivateFunctions
 
                     'got a list of methods with the same name and parameter count
                     If Not llstMethods Is Nothing Then
-                        Dim lnMethodeCount As Integer = 0
                         For Each lMethod As MethodInfo In llstMethods
                             'check if it is the function with the correct parameters
-                            Dim lnParmCount As Integer = 0
-                            Dim lbExam As Boolean = False
+                            Dim lnArgIndex As Integer = 0
+                            Dim lbMismatch As Boolean = False
                             Dim laryParams As ParameterInfo() = lMethod.GetParameters()
                             ' With no parameters there is nothing more to check.
                             If laryParams.Length = 0 Then Return lMethod
@@ -338,16 +337,15 @@ Namespace Model.PrivateFunctions
                                 ' A Nothing argument is accepted for any parameter type. Each
                                 ' mismatch is traced, and the next candidate in the same type is
                                 ' tried.
-                                If Not aobjParameters(lnParmCount) Is Nothing AndAlso Not lParam.ParameterType.IsAssignableFrom(aobjParameters(lnParmCount).GetType) Then
-                                    CTraceLog.TraceErrorCC(m_EventLog, "incompatible type in function {0} with parameter {1}", astrFunctionName, lnParmCount)
-                                    lbExam = True
+                                If Not aobjParameters(lnArgIndex) Is Nothing AndAlso Not lParam.ParameterType.IsAssignableFrom(aobjParameters(lnArgIndex).GetType) Then
+                                    CTraceLog.TraceErrorCC(m_EventLog, "incompatible type in function {0} with parameter {1}", astrFunctionName, lnArgIndex)
+                                    lbMismatch = True
                                 End If
-                                lnParmCount += 1
+                                lnArgIndex += 1
                             Next
                             ' Candidates from types earlier in GetTypes order are returned before
                             ' those in later types.
-                            If Not lbExam Then Return lMethod
-                            lnMethodeCount += 1
+                            If Not lbMismatch Then Return lMethod
                         Next
                     End If
                 Next
