@@ -130,9 +130,7 @@ Namespace Model.PrivateFunctions
       If Param Is Nothing Then Exit Sub
       Param.PreEditHandler = Nothing
 
-      ' In the following, if business logic specified invisible changes,
-      ' typically a Jump Value God Mode (0011)), then he won't get
-      ' informed about the not visible parameter change.
+      ' Changes that business logic makes invisibly are not reported to the user here.
       If e.Changed Then
         SetChangedParameterValue(Param, Ctl.Value)
       Else
@@ -195,11 +193,11 @@ Namespace Model.PrivateFunctions
       If Ctl Is Nothing Then Exit Sub
 
 
-      Dim LabelCtl As Control = DirectCast(Ctl, Control)
-      Dim ParentCtl As Control = LabelCtl.Parent
+      Dim OwnerCtl As Control = DirectCast(Ctl, Control)
+      Dim ParentCtl As Control = OwnerCtl.Parent
       ' Just below the control: Top 40 and Height 20 give Y 60 in the parent, which is then
       ' converted to screen coordinates. X follows the mouse.
-      Dim ShowLoc As Point = New Point(LabelCtl.Left, LabelCtl.Top + LabelCtl.Height)
+      Dim ShowLoc As Point = New Point(OwnerCtl.Left, OwnerCtl.Top + OwnerCtl.Height)
       Dim PopupLoc As Point = ParentCtl.PointToScreen(ShowLoc)
 
       Help.ShowPopup(Menu.SourceControl, Ctl.HelpText, New Point(Control.MousePosition.X, PopupLoc.Y))
@@ -223,7 +221,7 @@ Namespace Model.PrivateFunctions
       Dim CR As ControlRoot = FindControlRoot(Ctl)
       If CR Is Nothing Then Exit Sub
       Dim Param As IParameterBinding = CR.Parameter
-      If CR Is Nothing OrElse Param Is Nothing Then Exit Sub
+      If Param Is Nothing Then Exit Sub
 
       Ctl.SetEditValue(Param.DefaultValue)
     End Sub
@@ -245,7 +243,7 @@ Namespace Model.PrivateFunctions
       Dim CR As ControlRoot = FindControlRoot(Ctl)
       If CR Is Nothing Then Exit Sub
       Dim Param As IParameterBinding = CR.Parameter
-      If CR Is Nothing OrElse Param Is Nothing Then Exit Sub
+      If Param Is Nothing Then Exit Sub
 
       Ctl.SetEditValue(Param.PersistentValue)
     End Sub
@@ -269,7 +267,7 @@ Namespace Model.PrivateFunctions
       Dim CR As ControlRoot = FindControlRoot(Ctl)
       If CR Is Nothing Then Exit Sub
       Dim Param As IParameterBinding = CR.Parameter
-      If CR Is Nothing OrElse Param Is Nothing Then Exit Sub
+      If Param Is Nothing Then Exit Sub
 
       Dim Items As Menu.MenuItemCollection = MItem.Parent.MenuItems
       Dim nRangeIdx As Integer = 0
@@ -396,12 +394,12 @@ Namespace Model.PrivateFunctions
     ''' through Controls.
     ''' </summary>
     Private Sub ScanControl(aControl As Control)
-      Dim PrvCtl As Control
-      For Each PrvCtl In aControl.Controls
-        If TypeOf PrvCtl Is IParameterControl Then
+      Dim ChildCtl As Control
+      For Each ChildCtl In aControl.Controls
+        If TypeOf ChildCtl Is IParameterControl Then
           ' A container has been detected, unpack all
           ' parameter controls in the chain of consumers
-          Dim ParamCtl As IParameterControl = CType(PrvCtl, IParameterControl)
+          Dim ParamCtl As IParameterControl = CType(ChildCtl, IParameterControl)
           Do
             ' Controls with an empty ParameterId are skipped, but the chain is still followed past
             ' them.
@@ -422,11 +420,11 @@ Namespace Model.PrivateFunctions
             ParamCtl = ParamCtl.NextConsumer
           Loop Until ParamCtl Is Nothing
 
-        ElseIf TypeOf PrvCtl Is IParameterControlHost Then
-          Dim ParamHost As IParameterControlHost = CType(PrvCtl, IParameterControlHost)
+        ElseIf TypeOf ChildCtl Is IParameterControlHost Then
+          Dim ParamHost As IParameterControlHost = CType(ChildCtl, IParameterControlHost)
           ScanControl(ParamHost.Child)
         Else
-          ScanControl(PrvCtl)
+          ScanControl(ChildCtl)
         End If
       Next
     End Sub
@@ -457,8 +455,8 @@ Namespace Model.PrivateFunctions
     ''' Source picks the base state, and each error flag is ORed on top. Example: Source Modified
     ''' plus IsOutOfRange gives Modified Or RangeViolated.
     ''' </summary>
-    Private Shared Function GetCompositParameterState(aParameter As IParameterBinding) As ParamState
-      ' Composit of ParameterSource and ParameterState
+    Private Shared Function GetCompositeParameterState(aParameter As IParameterBinding) As ParamState
+      ' Composite of ParameterSource and ParameterState
       Dim Result As ParamState = ParamState.Original
 
       ' The value stored on the lowest level is obviously always original
@@ -474,7 +472,7 @@ Namespace Model.PrivateFunctions
       If aParameter.IsDeviceError Then Result = Result Or ParamState.PostsetFailure
       If aParameter.IsOutOfRange Then Result = Result Or ParamState.RangeViolated
       If aParameter.IsInvalidModified Then Result = Result Or ParamState.Tampered
-      Return result
+      Return Result
     End Function
 
     ''' <summary>
@@ -505,7 +503,7 @@ Namespace Model.PrivateFunctions
 
       ' Recomputed on every update kind, so the action follows both communication and
       ' executability.
-      ctl.ActionEnabled = _CommunicationSet AndAlso GIB.IsExecutable
+      Ctl.ActionEnabled = _CommunicationSet AndAlso GIB.IsExecutable
 
       ' A communication update touches only ActionEnabled.
       If aUpdateAction = UpdateDataAction.UpdateCommunication Then
@@ -513,61 +511,61 @@ Namespace Model.PrivateFunctions
       End If
 
       ' View elements without changing data
-      ctl.LabelText = _ParStateProvider.GetLabelText(Parameter)
-      ctl.UnitText = Parameter.Unit
+      Ctl.LabelText = _ParStateProvider.GetLabelText(Parameter)
+      Ctl.UnitText = Parameter.Unit
 
       Dim strDescription As String = String.Empty
-      ctl.HelpText = _ParStateProvider.GetHelpText(Parameter, strDescription)
-      ctl.ValueToolTip = strDescription
-      ctl.ValueIconToolTip = strDescription
+      Ctl.HelpText = _ParStateProvider.GetHelpText(Parameter, strDescription)
+      Ctl.ValueToolTip = strDescription
+      Ctl.ValueIconToolTip = strDescription
 
       ' Note: the default text of the action button is its expected name
       ' if no special label is defined.
-      ctl.ActionText = _ParStateProvider.GetActionText(Parameter)
+      Ctl.ActionText = _ParStateProvider.GetActionText(Parameter)
 
-      ctl.ParameterStyle = GetParameterStyle(Parameter)
+      Ctl.ParameterStyle = GetParameterStyle(Parameter)
 
-      ' Composit of ParameterSource and ParameterState
-      ctl.CurrentStatus = GetCompositParameterState(Parameter)
+      ' Composite of ParameterSource and ParameterState
+      Ctl.CurrentStatus = GetCompositeParameterState(Parameter)
 
-      ctl.ParameterIcon = _ParStateProvider.GetImageFromValueImageList(Parameter.IconIndex)
+      Ctl.ParameterIcon = _ParStateProvider.GetImageFromValueImageList(Parameter.IconIndex)
 
       ' Combo data
       Dim Items As List(Of String) = Parameter.ValueList
       ' An empty list is treated the same as no list.
       If Items Is Nothing OrElse Items.Count = 0 Then
-        ctl.ValueList = Nothing
+        Ctl.ValueList = Nothing
       Else
-        ctl.ValueList = Items.ToArray
+        Ctl.ValueList = Items.ToArray
       End If
 
-      ctl.ValueMaxLength = Parameter.TextLength
+      Ctl.ValueMaxLength = Parameter.TextLength
 
       ' Value and status icon are left alone while the user holds an unsaved edit, so a refresh
       ' does not overwrite typed text.
-      If Not ctl.IsInEditMode OrElse Not ctl.ValueIsChanged Then
+      If Not Ctl.IsInEditMode OrElse Not Ctl.ValueIsChanged Then
         ' Handle status display image
         Dim PS As ParameterState = Parameter.State
-        ctl.StatusIcon = _ParStateProvider.GetParameterStatusImage(Parameter, PS)
-        ctl.StatusIconToolTip = _ParStateProvider.GetParameterStatusToolTip(Parameter, PS)
+        Ctl.StatusIcon = _ParStateProvider.GetParameterStatusImage(Parameter, PS)
+        Ctl.StatusIconToolTip = _ParStateProvider.GetParameterStatusToolTip(Parameter, PS)
 
         Dim strValue As String = Nothing
-        If ctl.RawValueNeeded Then
+        If Ctl.RawValueNeeded Then
           strValue = Parameter.Value
         Else
           strValue = Parameter.Value
         End If
 
         ' Set new value, resets changed flag
-        ctl.Value = strValue
+        Ctl.Value = strValue
       End If
 
       ' Value icon
-      ctl.ValueIcon = _ParStateProvider.GetImageFromValueImageList(Parameter.ValueIconIndex)
+      Ctl.ValueIcon = _ParStateProvider.GetImageFromValueImageList(Parameter.ValueIconIndex)
 
       ' Handle some specific bits of the group item
-      ctl.ItemLocked = GIB.IsLocked
-      ctl.ItemVisible = GIB.IsVisible
+      Ctl.ItemLocked = GIB.IsLocked
+      Ctl.ItemVisible = GIB.IsVisible
       Return True
     End Function
 
@@ -657,7 +655,7 @@ Namespace Model.PrivateFunctions
     End Function
 
     Public Sub ScanContainer(aContainer As Control)
-      If aContainer Is Nothing Then Throw New ArgumentNullException("aContainerControl")
+      If aContainer Is Nothing Then Throw New ArgumentNullException("aContainer")
       ' Unwires previous controls but keeps the group items Init has just set, then refreshes
       ' everything.
       Close(True)
