@@ -69,7 +69,6 @@ Namespace Model.PrivateFunctions
                                ByVal aValue As String)
 
         ''' <summary>
-        ''' トリガーをトリガーする。
         ''' Löst die Aktion aus.
         ''' </summary>
         Function DoParameterAction(ByVal aParameter As IParameterBinding) As Boolean
@@ -78,7 +77,6 @@ Namespace Model.PrivateFunctions
         ''' Führt die weiteren Bearbeitung vor den Editieren durch(Werte aufzulisten).
         ''' </summary>
         ''' <param name="aParameter">
-        ''' 影響を受けるパラメータの名前指定します
         ''' Der zu betroffene Parametername
         ''' </param>
         ''' <returns>

@@ -9,7 +9,8 @@ Imports DTMFuncs = MIDETRA.DTM.PrivateFunctions
 Namespace Model.PrivateFunctions
 
     ''' <summary>
-    ''' 値の設定か動作する時に、追加の操作を（値の編集など）許可するインターフェイス
+    ''' Interface, das beim Setzen eines Werts oder beim Auslösen einer Aktion weitere Schritte
+    ''' (etwa das Editieren des Werts) erlaubt.
     ''' </summary>
     Public Interface IPreEditHandler
 
