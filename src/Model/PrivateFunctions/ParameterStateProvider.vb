@@ -560,14 +560,14 @@ Namespace Model.PrivateFunctions
                 Dim Default_item As Windows.Forms.MenuItem
 
                 ' Menu Item
-                Default_item = menuItemCollection.Add((Me.GetMenuText(MenuEntry.MnDefault)) + (Parameter.DefaultValue))
+                Default_item = menuItemCollection.Add(Me.GetMenuText(MenuEntry.MnDefault) + Parameter.DefaultValue)
                 Default_item.Enabled = aNodeItem.IsEditable
                 AddHandler Default_item.Click, aMenuDef_Click
             End If
             If Not Parameter.PersistentValue Is Nothing Then
                 Dim Persistent_item As Windows.Forms.MenuItem
 
-                Persistent_item = menuItemCollection.Add((GetMenuText(MenuEntry.MnPersistent)) + (Parameter.PersistentValue))
+                Persistent_item = menuItemCollection.Add(Me.GetMenuText(MenuEntry.MnPersistent) + Parameter.PersistentValue)
                 Persistent_item.Enabled = aNodeItem.IsEditable
 
                 AddHandler Persistent_item.Click, aMenuPers_Click
@@ -575,27 +575,27 @@ Namespace Model.PrivateFunctions
             ' Non-numeric ReadOnly parameters show all ranges as one disabled summary line.
             ' Selection style shows no range entries. All others get clickable min and max items
             ' per range.
-            If (Parameter.Style = ParameterStyle.[ReadOnly] And (Not Parameter.IsNumeric)) Then
+            If Parameter.Style = ParameterStyle.[ReadOnly] And Not Parameter.IsNumeric Then
                 Dim RangeString As String
 
                 RangeString = GetRangeString(Parameter)
                 If RangeString <> "" Then
                     Dim rangeItem As Windows.Forms.MenuItem
 
-                    rangeItem = menuItemCollection.Add((Me.GetMenuText(MenuEntry.MnRange)) + RangeString)
+                    rangeItem = menuItemCollection.Add(Me.GetMenuText(MenuEntry.MnRange) + RangeString)
                     rangeItem.Enabled = False
                 End If
-            ElseIf (Parameter.Style <> ParameterStyle.Selection) Then
+            ElseIf Parameter.Style <> ParameterStyle.Selection Then
                 Dim range As Windows.Forms.MenuItem
                 Dim itemCollection As Windows.Forms.Menu.MenuItemCollection
 
-                For i As Integer = 0 To Parameter.RangeCount - 1 Step 1
+                For i As Integer = 0 To Parameter.RangeCount - 1
                     ' With more than one range, each range gets its own submenu titled with the
                     ' range text and its zero-based index. A single range puts its items straight
                     ' into the main menu.
                     If Parameter.RangeCount > 1 Then
                         ' Merke mns als neues item - der dummy muss zuerst angeheftet werden.
-                        range = menuItemCollection.Add((Me.GetMenuText(MenuEntry.MnRange)) + i.ToString)
+                        range = menuItemCollection.Add(Me.GetMenuText(MenuEntry.MnRange) + i.ToString)
                         itemCollection = range.MenuItems
                         ' The hidden first child holds the range index as its text.
                         itemCollection.Add(i.ToString()).Visible = False
@@ -603,17 +603,17 @@ Namespace Model.PrivateFunctions
                         itemCollection = menuItemCollection
                     End If
 
-                    Dim minPrsnt As Boolean
-                    Dim maxPrsnt As Boolean
+                    Dim minPresent As Boolean
+                    Dim maxPresent As Boolean
                     Dim isUnique As Boolean
 
-                    minPrsnt = Not (Parameter.RangeMinValues.Item(i) Is Nothing)
-                    maxPrsnt = Not (Parameter.RangeMaxValues.Item(i) Is Nothing)
+                    minPresent = Not (Parameter.RangeMinValues.Item(i) Is Nothing)
+                    maxPresent = Not (Parameter.RangeMaxValues.Item(i) Is Nothing)
                     isUnique = False
-                    If ((minPrsnt = True) And (maxPrsnt)) Then
+                    If minPresent And maxPresent Then
                         ' Equal min and max give a single item showing just the value, wired to
                         ' the min handler. For example, min "5" and max "5" give "5".
-                        isUnique = ((Parameter.RangeMinValues.Item(i)) = (Parameter.RangeMaxValues.Item(i)))
+                        isUnique = (Parameter.RangeMinValues.Item(i) = Parameter.RangeMaxValues.Item(i))
 
                         If isUnique Then
                             Dim uniqueItem As Windows.Forms.MenuItem
@@ -625,19 +625,19 @@ Namespace Model.PrivateFunctions
                         End If
                     End If
                     ' Otherwise min and max are offered as separate items, each only when present.
-                    If (isUnique = False) Then
-                        If (minPrsnt = True) Then
+                    If Not isUnique Then
+                        If minPresent Then
                             Dim minItem As Windows.Forms.MenuItem
 
-                            minItem = itemCollection.Add((Me.GetMenuText(MenuEntry.MnMin)) + (Parameter.RangeMinValues.Item(i)))
+                            minItem = itemCollection.Add(Me.GetMenuText(MenuEntry.MnMin) + Parameter.RangeMinValues.Item(i))
                             minItem.Enabled = aNodeItem.IsEditable
 
                             AddHandler minItem.Click, aMenuMin_Click
                         End If
-                        If (maxPrsnt = True) Then
+                        If maxPresent Then
                             Dim maxItem As Windows.Forms.MenuItem
 
-                            maxItem = itemCollection.Add((GetMenuText(MenuEntry.MnMax)) + (Parameter.RangeMaxValues.Item(i)))
+                            maxItem = itemCollection.Add(Me.GetMenuText(MenuEntry.MnMax) + Parameter.RangeMaxValues.Item(i))
                             maxItem.Enabled = aNodeItem.IsEditable
 
                             AddHandler maxItem.Click, aMenuMax_Click
