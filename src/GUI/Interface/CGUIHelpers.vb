@@ -23,10 +23,7 @@ Public Class CGUIHelpers
     'SB_SETTEXT chooses between ANSI and UNICODE based on your compilation setting.
     Private Const SB_SETTEXT As Integer = SB_SETTEXTA
 
-    ''' <summary>
-    ''' This equals WM_USER + 9.
-    ''' </summary>
-    Public Const PBM_SETBARCOLOR As Integer = 1033 '0x409
+    Public Const PBM_SETBARCOLOR As Integer = WM_USER + 9
     Public Const PBM_SETBKCOLOR As Integer = CCM_SETBKCOLOR  '0x2001
 
 #End Region
